@@ -60,15 +60,18 @@ Class TdsSession
                 Dim message As Byte() = ReadMessage(type)
                 If message Is Nothing Then Exit Do
                 Dim w As New BinaryWriter(New MemoryStream)
+                Dim loginPacketSize As Integer = -1
                 Select Case type
                     Case &H12 : Prelogin(w)
-                    Case &H10 : If Not Login(New BinaryReader(New MemoryStream(message)), w) Then Send(w) : Exit Do
+                    Case &H10 : loginPacketSize = Login(New BinaryReader(New MemoryStream(message)), w)
                     Case &H1 : Batch(message, w)
                     Case &H3 : Rpc(New BinaryReader(New MemoryStream(message)), w)
                     Case &H6 : WriteDone(w, DONE, DONE_ATTN, 0, 0)
                     Case Else : WriteError(w, 50000, "TDS packet type " & type & " is not supported by the stand-in") : WriteDone(w, DONE, DONE_ERROR, 0, 0)
                 End Select
                 Send(w)
+                If loginPacketSize = 0 Then Exit Do
+                If loginPacketSize > 0 Then PacketSize = loginPacketSize
             Loop
         Catch ex As IOException
         Finally
@@ -100,10 +103,9 @@ Class TdsSession
         Return buffer
     End Function
 
-    ''' <summary>Sends the tokens written to w, if any, as one tabular-result message, split into packets.</summary>
+    ''' <summary>Sends the tokens written to w as one tabular-result message, split into packets.</summary>
     Private Sub Send(w As BinaryWriter)
         Dim data As Byte() = CType(w.BaseStream, MemoryStream).ToArray()
-        If data.Length = 0 Then Return
         Dim offset As Integer = 0
         Dim id As Byte = 1
         Do
@@ -137,7 +139,8 @@ Class TdsSession
         w.Write(New Byte() {15, 0, 0, 0, 0, 0, 2, 0, 0, 0, 0, 0, 0})
     End Sub
 
-    Private Function Login(r As BinaryReader, w As BinaryWriter) As Boolean
+    ''' <summary>Writes the login's answer; returns the packet size the client asked for, or 0 when MariaDB refused.</summary>
+    Private Function Login(r As BinaryReader, w As BinaryWriter) As Integer
         r.BaseStream.Position = 8
         Dim requestedSize As Integer = r.ReadInt32()
         Dim database As String = ReadLoginString(r, 68)
@@ -149,7 +152,7 @@ Class TdsSession
         Catch ex As MySqlException
             WriteError(w, 18456, "Login failed: " & ex.Message)
             WriteDone(w, DONE, DONE_ERROR, 0, 0)
-            Return False
+            Return 0
         End Try
         WriteToken(w, &HE3, Sub(b)
                                 b.Write(CByte(1)) : WriteBVarChar(b, settings.Database) : WriteBVarChar(b, "")
@@ -165,10 +168,7 @@ Class TdsSession
                                 WriteBVarChar(b, "SQL Server stand-in") : b.Write(New Byte() {15, 0, 0, 0})
                             End Sub)
         WriteDone(w, DONE, 0, 0, 0)
-        Send(w)
-        w.BaseStream.SetLength(0)
-        PacketSize = requestedSize
-        Return True
+        Return requestedSize
     End Function
 
     Private Shared Function ReadLoginString(r As BinaryReader, at As Integer) As String
