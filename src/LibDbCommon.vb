@@ -18,12 +18,17 @@ Public Class LibDBCommon
         Else
             cmd = CreateCommand("Select Max(" + StrColumnName + ") From " & StrTableName, AppConfig.ConnectString)
         End If
-        Dim output As Object = cmd.ExecuteScalar()
-        If Equals(output, DBNull.Value) Then
-            resut = 0
-        Else
-            resut = cmd.ExecuteScalar()
-        End If
+        Try
+            Dim output As Object = cmd.ExecuteScalar()
+            If Equals(output, DBNull.Value) Then
+                resut = 0
+            Else
+                resut = cmd.ExecuteScalar()
+            End If
+        Finally
+            cmd.Connection.Dispose()
+            cmd.Dispose()
+        End Try
         Return resut
     End Function
 
@@ -35,12 +40,17 @@ Public Class LibDBCommon
         Else
             cmd = CreateCommandOleDb("Select Max(" + StrColumnName + ") From " & StrTableName, AppConfig.ConnectString)
         End If
-        Dim output As Object = cmd.ExecuteScalar()
-        If Equals(output, DBNull.Value) Then
-            resut = 0
-        Else
-            resut = cmd.ExecuteScalar()
-        End If
+        Try
+            Dim output As Object = cmd.ExecuteScalar()
+            If Equals(output, DBNull.Value) Then
+                resut = 0
+            Else
+                resut = cmd.ExecuteScalar()
+            End If
+        Finally
+            cmd.Connection.Dispose()
+            cmd.Dispose()
+        End Try
         Return resut
     End Function
 
@@ -144,12 +154,15 @@ Public Class LibDBCommon
         Dim DBAdapter As OleDbDataAdapter
         Dim DBCmd As OleDbCommand
         DBConn.Open()
-        DBCmd = New OleDbCommand(SQLString, DBConn)
-        DBAdapter = New OleDbDataAdapter(DBCmd)
-        DBAdapter.Fill(NewTable)
-        DBAdapter = Nothing
-        DBCmd = Nothing
-        DBConn.Close()
+        Try
+            DBCmd = New OleDbCommand(SQLString, DBConn)
+            DBAdapter = New OleDbDataAdapter(DBCmd)
+            DBAdapter.Fill(NewTable)
+            DBAdapter = Nothing
+            DBCmd = Nothing
+        Finally
+            DBConn.Close()
+        End Try
         Return NewTable
     End Function
 
@@ -199,8 +212,8 @@ Public Class LibDBCommon
         Dim iResult As Integer
         Try
             iResult = command.ExecuteNonQuery()
-        Catch ex As Exception
-            iResult = 0
+        Catch
+            Throw
         Finally
             ExecuteSQLQuery = iResult
         End Try
@@ -211,8 +224,8 @@ Public Class LibDBCommon
         Dim iResult As Integer
         Try
             iResult = command.ExecuteNonQuery()
-        Catch ex As Exception
-            iResult = 0
+        Catch
+            Throw
         Finally
             ExecuteSQLQuery = iResult
         End Try
@@ -679,11 +692,13 @@ Public Class LibDBCommon
             cmd = CreateCommand(SQL, ConnectString)
             Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch
-            If cmd.Connection.State <> ConnectionState.Closed Then
-                cmd.Connection.Close()
-                cmd.Connection.Dispose()
+            If cmd IsNot Nothing Then
+                If cmd.Connection.State <> ConnectionState.Closed Then
+                    cmd.Connection.Close()
+                    cmd.Connection.Dispose()
+                End If
+                cmd.Dispose()
             End If
-            cmd.Dispose()
             Throw
         End Try
 
@@ -707,11 +722,13 @@ Public Class LibDBCommon
         Catch
             Throw
         Finally
-            If cmd.Connection.State = ConnectionState.Open Then
-                cmd.Connection.Close()
+            If cmd IsNot Nothing Then
+                If cmd.Connection.State = ConnectionState.Open Then
+                    cmd.Connection.Close()
+                End If
+                cmd.Connection.Dispose()
+                cmd.Dispose()
             End If
-            cmd.Connection.Dispose()
-            cmd.Dispose()
         End Try
         Return Value
     End Function
@@ -727,11 +744,13 @@ Public Class LibDBCommon
         Catch
             Throw
         Finally
-            If cmd.Connection.State = ConnectionState.Open Then
-                cmd.Connection.Close()
+            If cmd IsNot Nothing Then
+                If cmd.Connection.State = ConnectionState.Open Then
+                    cmd.Connection.Close()
+                End If
+                cmd.Connection.Dispose()
+                cmd.Dispose()
             End If
-            cmd.Connection.Dispose()
-            cmd.Dispose()
         End Try
         Return Value
     End Function
@@ -748,11 +767,13 @@ Public Class LibDBCommon
         Catch
             Throw
         Finally
-            If cmd.Connection.State = ConnectionState.Open Then
-                cmd.Connection.Close()
+            If cmd IsNot Nothing Then
+                If cmd.Connection.State = ConnectionState.Open Then
+                    cmd.Connection.Close()
+                End If
+                cmd.Connection.Dispose()
+                cmd.Dispose()
             End If
-            cmd.Connection.Dispose()
-            cmd.Dispose()
         End Try
         Return Value
     End Function
@@ -777,6 +798,7 @@ Public Class LibDBCommon
             Cmd.CommandText = StrColumnName(0)
 
             'loop to add all parameter type managed by sp
+            If pStrParameters = "" Then StrParameters = New String() {}
             For i = 0 To StrParameters.Length - 1
                 Dim StrColumnNameParameters() As String
                 StrColumnNameParameters = Split(StrParameters(i), ",")
@@ -834,6 +856,7 @@ Public Class LibDBCommon
             Cmd.CommandText = StrColumnName(0)
 
             'loop to add all parameter type managed by sp
+            If pStrParameters = "" Then StrParameters = New String() {}
             For i = 0 To StrParameters.Length - 1
                 Dim StrColumnNameParameters() As String
                 StrColumnNameParameters = Split(StrParameters(i), ",")
@@ -887,6 +910,7 @@ Public Class LibDBCommon
             Cmd.CommandText = StrColumnName(0)
 
             'loop to add all parameter type managed by sp
+            If pStrParameters = "" Then StrParameters = New String() {}
             For i = 0 To StrParameters.Length - 1
                 Dim StrColumnNameParameters() As String
                 StrColumnNameParameters = Split(StrParameters(i), ",")

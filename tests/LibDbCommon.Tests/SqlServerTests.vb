@@ -97,9 +97,22 @@ Public Class SqlServerTests
     End Sub
 
     <Fact>
+    Public Sub GetMaxColumnValueFromDataTableGivesBackItsConnection()
+        LibConfigCommon.AppConfig.ConnectString = ConnectString & ";Max Pool Size=1;Connect Timeout=5"
+        Try
+            Assert.Equal(3.0, Db.GetMaxColumnValueFromDataTable("Item", "Id", ""))
+            Assert.Equal(3.0, Db.GetMaxColumnValueFromDataTable("Item", "Id", ""))
+        Finally
+            LibConfigCommon.AppConfig.ConnectString = ConnectString
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SpExecuteScalarReturnsRowsAffected()
         Assert.Equal(1, Db.spExecuteScalar("AddItem,5,Cap", "@pId,SqlDbType.BigInt|@pName,SqlDbType.VarChar"))
         Assert.Equal("Pen,Ink,,Cap", Names())
+        Db.spExecuteScalar("DeleteAll", "")
+        Assert.Equal("", Names())
     End Sub
 
     <Fact>
@@ -107,6 +120,8 @@ Public Class SqlServerTests
         Dim cmd As SqlClient.SqlCommand = Db.GetSQLMultiParamCommand("SetNote,2,<a>b</a>", "@pId,SqlDbType.Int|@pNote,SqlDbType.XML")
         cmd.Connection.Close()
         Assert.Equal("<a>b</a>", LibDBCommon.ExecuteScalar("SELECT Note FROM Item WHERE Id = 2", ConnectString))
+        Db.GetSQLMultiParamCommand("DeleteAll", "").Connection.Close()
+        Assert.Equal("", Names())
     End Sub
 
     <Fact>
@@ -114,6 +129,8 @@ Public Class SqlServerTests
         Dim cmd As SqlClient.SqlCommand = Db.spGetSQLCommand("SetPrice,1,9.99,dear", "@pId,SqlDbType.Int|@pPrice,SqlDbType.Decimal|@pNote,SqlDbType.Text")
         cmd.Connection.Close()
         Assert.Equal(9.99, Db.GetMaxColumnValueFromDataTable("Item", "Price", "Note = 'dear'"))
+        Db.spGetSQLCommand("DeleteAll", "").Connection.Close()
+        Assert.Equal("", Names())
     End Sub
 
     <Fact>
