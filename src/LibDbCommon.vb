@@ -11,7 +11,7 @@ Imports LibConfigCommon
 Public Class LibDBCommon
 
     Public Function GetMaxColumnValueFromDataTable(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilterName As String) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As IDbCommand
         If StrFilterName <> "" Then
             cmd = CreateCommand("Select Max(" + StrColumnName + ") From " & StrTableName & " Where " & StrFilterName, AppConfig.ConnectString)
@@ -21,19 +21,19 @@ Public Class LibDBCommon
         Try
             Dim output As Object = cmd.ExecuteScalar()
             If Equals(output, DBNull.Value) Then
-                resut = 0
+                Result = 0
             Else
-                resut = cmd.ExecuteScalar()
+                Result = cmd.ExecuteScalar()
             End If
         Finally
             cmd.Connection.Dispose()
             cmd.Dispose()
         End Try
-        Return resut
+        Return Result
     End Function
 
     Public Function GetMaxColumnValueFromDataTableOleDb(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilterName As String) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As OleDbCommand
         If StrFilterName <> "" Then
             cmd = CreateCommandOleDb("Select Max(" + StrColumnName + ") From " & StrTableName & " Where " & StrFilterName, AppConfig.ConnectString)
@@ -43,19 +43,19 @@ Public Class LibDBCommon
         Try
             Dim output As Object = cmd.ExecuteScalar()
             If Equals(output, DBNull.Value) Then
-                resut = 0
+                Result = 0
             Else
-                resut = cmd.ExecuteScalar()
+                Result = cmd.ExecuteScalar()
             End If
         Finally
             cmd.Connection.Dispose()
             cmd.Dispose()
         End Try
-        Return resut
+        Return Result
     End Function
 
     Public Function GetMaxColumnValueFromDBTable(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilterName As String, ByRef DBTrans As OleDbTransaction, ByRef DBConn As OleDbConnection) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As OleDbCommand
         If StrFilterName <> "" Then
             cmd = New OleDbCommand("Select Max(" + StrColumnName + ") From " & StrTableName & " Where " & StrFilterName, DBConn)
@@ -66,15 +66,15 @@ Public Class LibDBCommon
 
         Dim output As Object = cmd.ExecuteScalar()
         If Equals(output, DBNull.Value) Then
-            resut = 0
+            Result = 0
         Else
-            resut = cmd.ExecuteScalar()
+            Result = cmd.ExecuteScalar()
         End If
-        Return resut
+        Return Result
     End Function
 
     Public Function GetMinColumnValueFromDBTable(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilterName As String, ByRef DBTrans As OleDbTransaction, ByRef DBConn As OleDbConnection) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As OleDbCommand
         If StrFilterName <> "" Then
             cmd = New OleDbCommand("Select Min(" + StrColumnName + ") From " & StrTableName & " Where " & StrFilterName, DBConn)
@@ -85,15 +85,15 @@ Public Class LibDBCommon
 
         Dim output As Object = cmd.ExecuteScalar()
         If Equals(output, DBNull.Value) Then
-            resut = 0
+            Result = 0
         Else
-            resut = cmd.ExecuteScalar()
+            Result = cmd.ExecuteScalar()
         End If
-        Return resut
+        Return Result
     End Function
 
     Public Function GetMaxColumnValueFromODBCDBTable(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilerName As String, ByRef DBTrans As OdbcTransaction, ByRef DBConn As OdbcConnection) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As OdbcCommand
         If StrFilerName <> "" Then
             cmd = New OdbcCommand("Select Max(" + StrColumnName + ") From " & StrTableName & " WHERE " & StrFilerName, DBConn)
@@ -104,15 +104,15 @@ Public Class LibDBCommon
 
         Dim output As Object = cmd.ExecuteScalar()
         If Equals(output, DBNull.Value) Then
-            resut = 0
+            Result = 0
         Else
-            resut = cmd.ExecuteScalar()
+            Result = cmd.ExecuteScalar()
         End If
-        Return resut
+        Return Result
     End Function
 
     Public Function GetMaxColumnValueFromOleDbDBTable(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilerName As String, ByRef DBTrans As OleDbTransaction, ByRef DBConn As OleDbConnection) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As OleDbCommand
         If StrFilerName <> "" Then
             cmd = New OleDbCommand("Select Max(" + StrColumnName + ") From " & StrTableName & " WHERE " & StrFilerName, DBConn)
@@ -123,15 +123,15 @@ Public Class LibDBCommon
 
         Dim output As Object = cmd.ExecuteScalar()
         If Equals(output, DBNull.Value) Then
-            resut = 0
+            Result = 0
         Else
-            resut = cmd.ExecuteScalar()
+            Result = cmd.ExecuteScalar()
         End If
-        Return resut
+        Return Result
     End Function
 
     Public Function GetMinColumnValueFromODBCDBTable(ByVal StrTableName As String, ByVal StrColumnName As String, ByVal StrFilerName As String, ByRef DBTrans As OdbcTransaction, ByRef DBConn As OdbcConnection) As Double
-        Dim resut As Double
+        Dim Result As Double
         Dim cmd As OdbcCommand
         If StrFilerName <> "" Then
             cmd = New OdbcCommand("Select Min(" + StrColumnName + ") From " & StrTableName & " WHERE " & StrFilerName, DBConn)
@@ -142,11 +142,11 @@ Public Class LibDBCommon
 
         Dim output As Object = cmd.ExecuteScalar()
         If Equals(output, DBNull.Value) Then
-            resut = 0
+            Result = 0
         Else
-            resut = cmd.ExecuteScalar()
+            Result = cmd.ExecuteScalar()
         End If
-        Return resut
+        Return Result
     End Function
 
     Public Function GenerateDataTableFromSQL(ByVal StrTableName As String, ByVal SQLString As String, ByRef DBConn As OleDbConnection) As DataTable
