@@ -783,19 +783,19 @@ Public Class LibDBCommon
     Public Function spExecuteScalar( _
       ByVal pStrStoredProcedure As String, _
       ByVal pStrParameters As String) As Object
-        Dim StrColumnName() As String
+        Dim StrProcedureAndValues() As String
         Dim StrParameters() As String
         Dim i As Long
         Dim StrName As String
         Dim Cmd As System.Data.SqlClient.SqlCommand = Nothing
         Dim Value As Object = Nothing
         Try
-            StrColumnName = Split(pStrStoredProcedure, ",")
+            StrProcedureAndValues = Split(pStrStoredProcedure, ",")
             StrParameters = Split(pStrParameters, "|")
             Cmd = New SqlClient.SqlCommand
             Cmd.Connection = AppConfig.DbSqlConnection
             Cmd.CommandType = CommandType.StoredProcedure
-            Cmd.CommandText = StrColumnName(0)
+            Cmd.CommandText = StrProcedureAndValues(0)
 
             'loop to add all parameter type managed by sp
             If pStrParameters = "" Then StrParameters = New String() {}
@@ -817,11 +817,11 @@ Public Class LibDBCommon
                 End If
             Next
             'Loop to add all parameter value managed in sp
-            For i = 1 To StrColumnName.Length - 1
+            For i = 1 To StrProcedureAndValues.Length - 1
                 Dim StrColumnNameParameters2() As String
                 StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
                 StrName = "" + StrColumnNameParameters2(0) + ""
-                Cmd.Parameters(StrName).Value = StrColumnName(i)
+                Cmd.Parameters(StrName).Value = StrProcedureAndValues(i)
             Next
             Cmd.Connection.Open()
             Cmd.CommandTimeout = 3000
@@ -841,19 +841,19 @@ Public Class LibDBCommon
     Public Function GetSQLMultiParamCommand( _
       ByVal pStrStoredProcedure As String, _
       ByVal pStrParameters As String) As System.Data.SqlClient.SqlCommand
-        Dim StrColumnName() As String
+        Dim StrProcedureAndValues() As String
         Dim StrParameters() As String
         Dim i As Long
         Dim StrName As String
         Dim Cmd As System.Data.SqlClient.SqlCommand = Nothing
         Dim Value As Object = Nothing
         Try
-            StrColumnName = Split(pStrStoredProcedure, ",")
+            StrProcedureAndValues = Split(pStrStoredProcedure, ",")
             StrParameters = Split(pStrParameters, "|")
             Cmd = New SqlClient.SqlCommand
             Cmd.Connection = AppConfig.DbSqlConnection
             Cmd.CommandType = CommandType.StoredProcedure
-            Cmd.CommandText = StrColumnName(0)
+            Cmd.CommandText = StrProcedureAndValues(0)
 
             'loop to add all parameter type managed by sp
             If pStrParameters = "" Then StrParameters = New String() {}
@@ -875,11 +875,11 @@ Public Class LibDBCommon
                 End If
             Next
             'Loop to add all parameter value managed in sp
-            For i = 1 To StrColumnName.Length - 1
+            For i = 1 To StrProcedureAndValues.Length - 1
                 Dim StrColumnNameParameters2() As String
                 StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
                 StrName = "" + StrColumnNameParameters2(0) + ""
-                Cmd.Parameters(StrName).Value = StrColumnName(i)
+                Cmd.Parameters(StrName).Value = StrProcedureAndValues(i)
             Next
             Cmd.CommandTimeout = 3000
             Cmd.Connection.Open()
@@ -895,19 +895,19 @@ Public Class LibDBCommon
     Public Function spGetSQLCommand( _
       ByVal pStrStoredProcedure As String, _
       ByVal pStrParameters As String) As System.Data.SqlClient.SqlCommand
-        Dim StrColumnName() As String
+        Dim StrProcedureAndValues() As String
         Dim StrParameters() As String
         Dim i As Long
         Dim StrName As String
         Dim Cmd As System.Data.SqlClient.SqlCommand = Nothing
         Dim Value As Object = Nothing
         Try
-            StrColumnName = Split(pStrStoredProcedure, ",")
+            StrProcedureAndValues = Split(pStrStoredProcedure, ",")
             StrParameters = Split(pStrParameters, "|")
             Cmd = New SqlClient.SqlCommand
             Cmd.Connection = AppConfig.DbSqlConnection
             Cmd.CommandType = CommandType.StoredProcedure
-            Cmd.CommandText = StrColumnName(0)
+            Cmd.CommandText = StrProcedureAndValues(0)
 
             'loop to add all parameter type managed by sp
             If pStrParameters = "" Then StrParameters = New String() {}
@@ -929,11 +929,11 @@ Public Class LibDBCommon
                 End If
             Next
             'Loop to add all parameter value managed in sp
-            For i = 1 To StrColumnName.Length - 1
+            For i = 1 To StrProcedureAndValues.Length - 1
                 Dim StrColumnNameParameters2() As String
                 StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
                 StrName = "" + StrColumnNameParameters2(0) + ""
-                Cmd.Parameters(StrName).Value = StrColumnName(i)
+                Cmd.Parameters(StrName).Value = StrProcedureAndValues(i)
             Next
             Cmd.CommandTimeout = 3000
             Cmd.Connection.Open()
