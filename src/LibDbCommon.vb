@@ -233,12 +233,10 @@ Public Class LibDBCommon
 
     Public Sub FillComboWithCollections(ByRef CBox As ComboBox, ByRef CollIdentifier As List(Of Integer), ByRef DataSource As DataTable, ByVal FilterExpression As String, ByVal Sort As String, ByVal IdentifierMember As String, ByVal DisplayMember As String)
         Dim Drw() As DataRow = DataSource.Select(FilterExpression, Sort)
-        Dim i As Integer = -1
         CollIdentifier.Clear()
         CBox.Items.Clear()
         CBox.ResetText()
         For Each dwRow As DataRow In Drw
-            i += 1
             CBox.Items.Add(Trim(dwRow(DisplayMember)))
             CollIdentifier.Add(dwRow(IdentifierMember))
         Next
@@ -246,11 +244,9 @@ Public Class LibDBCommon
 
     Public Sub FillComboWithCollections(ByRef CBox As DataGridViewComboBoxColumn, ByRef CollIdentifier As List(Of Integer), ByRef DataSource As DataTable, ByVal FilterExpression As String, ByVal Sort As String, ByVal IdentifierMember As String, ByVal DisplayMember As String)
         Dim Drw() As DataRow = DataSource.Select(FilterExpression, Sort)
-        Dim i As Integer = -1
         CollIdentifier.Clear()
         CBox.Items.Clear()
         For Each dwRow As DataRow In Drw
-            i += 1
             CBox.Items.Add(dwRow(DisplayMember))
             CollIdentifier.Add(dwRow(IdentifierMember))
         Next
@@ -258,20 +254,16 @@ Public Class LibDBCommon
 
     Public Sub FillCombo(ByRef CBox As DataGridViewComboBoxColumn, ByRef DataSource As DataTable, ByVal FilterExpression As String, ByVal DisplayMember As String)
         Dim Drw() As DataRow = DataSource.Select(FilterExpression, DisplayMember)
-        Dim i As Integer = -1
         CBox.Items.Clear()
         For Each dwRow As DataRow In Drw
-            i += 1
             CBox.Items.Add(dwRow(DisplayMember))
         Next
     End Sub
 
     Public Sub FillCombo(ByRef CBox As ComboBox, ByRef DataSource As DataTable, ByVal FilterExpression As String, ByVal DisplayMember As String, ByVal Sort As String)
         Dim Drw() As DataRow = DataSource.Select(FilterExpression, Sort)
-        Dim i As Integer = -1
         CBox.Items.Clear()
         For Each dwRow As DataRow In Drw
-            i += 1
             If Not dwRow(DisplayMember).Equals(DBNull.Value) Then
                 CBox.Items.Add(dwRow(DisplayMember))
             End If
@@ -786,7 +778,6 @@ Public Class LibDBCommon
         Dim StrProcedureAndValues() As String
         Dim StrParameters() As String
         Dim i As Long
-        Dim StrName As String
         Dim Cmd As System.Data.SqlClient.SqlCommand = Nothing
         Dim Value As Object = Nothing
         Try
@@ -820,8 +811,7 @@ Public Class LibDBCommon
             For i = 1 To StrProcedureAndValues.Length - 1
                 Dim StrColumnNameParameters2() As String
                 StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
-                StrName = "" + StrColumnNameParameters2(0) + ""
-                Cmd.Parameters(StrName).Value = StrProcedureAndValues(i)
+                Cmd.Parameters(StrColumnNameParameters2(0)).Value = StrProcedureAndValues(i)
             Next
             Cmd.Connection.Open()
             Cmd.CommandTimeout = 3000
@@ -844,9 +834,7 @@ Public Class LibDBCommon
         Dim StrProcedureAndValues() As String
         Dim StrParameters() As String
         Dim i As Long
-        Dim StrName As String
         Dim Cmd As System.Data.SqlClient.SqlCommand = Nothing
-        Dim Value As Object = Nothing
         Try
             StrProcedureAndValues = Split(pStrStoredProcedure, ",")
             StrParameters = Split(pStrParameters, "|")
@@ -878,16 +866,13 @@ Public Class LibDBCommon
             For i = 1 To StrProcedureAndValues.Length - 1
                 Dim StrColumnNameParameters2() As String
                 StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
-                StrName = "" + StrColumnNameParameters2(0) + ""
-                Cmd.Parameters(StrName).Value = StrProcedureAndValues(i)
+                Cmd.Parameters(StrColumnNameParameters2(0)).Value = StrProcedureAndValues(i)
             Next
             Cmd.CommandTimeout = 3000
             Cmd.Connection.Open()
             Cmd.ExecuteNonQuery()
         Catch
             Throw
-        Finally
-
         End Try
         Return Cmd
     End Function
@@ -898,9 +883,7 @@ Public Class LibDBCommon
         Dim StrProcedureAndValues() As String
         Dim StrParameters() As String
         Dim i As Long
-        Dim StrName As String
         Dim Cmd As System.Data.SqlClient.SqlCommand = Nothing
-        Dim Value As Object = Nothing
         Try
             StrProcedureAndValues = Split(pStrStoredProcedure, ",")
             StrParameters = Split(pStrParameters, "|")
@@ -932,16 +915,13 @@ Public Class LibDBCommon
             For i = 1 To StrProcedureAndValues.Length - 1
                 Dim StrColumnNameParameters2() As String
                 StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
-                StrName = "" + StrColumnNameParameters2(0) + ""
-                Cmd.Parameters(StrName).Value = StrProcedureAndValues(i)
+                Cmd.Parameters(StrColumnNameParameters2(0)).Value = StrProcedureAndValues(i)
             Next
             Cmd.CommandTimeout = 3000
             Cmd.Connection.Open()
             Cmd.ExecuteNonQuery()
         Catch
             Throw
-        Finally
-
         End Try
         Return Cmd
     End Function
@@ -950,9 +930,8 @@ Public Class LibDBCommon
       ByVal pStrStoredProcedure As String, _
       ByVal pStrParameter As String) As System.Data.SqlClient.SqlCommand
         Dim StrParameters() As String
-        Dim DBSqlCommand As New System.Data.SqlClient.SqlCommand
-        Dim DBSqlConnection As New System.Data.SqlClient.SqlConnection
-        Dim StrName As String
+        Dim DBSqlCommand As System.Data.SqlClient.SqlCommand
+        Dim DBSqlConnection As System.Data.SqlClient.SqlConnection
 
         StrParameters = Split(pStrParameter, ",")
         DBSqlConnection = LibConfigCommon.AppConfig.DbSqlConnection
@@ -972,9 +951,7 @@ Public Class LibDBCommon
                 DBSqlCommand.Parameters.Add(StrParameters(0), SqlDbType.Int).Direction = ParameterDirection.Input
             End If
 
-            StrName = "" + StrParameters(0) + ""
-
-            DBSqlCommand.Parameters(StrName).Value = StrParameters(2)
+            DBSqlCommand.Parameters(StrParameters(0)).Value = StrParameters(2)
         End If
 
         DBSqlCommand.Connection.Open()
@@ -990,9 +967,8 @@ Public Class LibDBCommon
       ByVal pStrOutParmeter As String) As System.Data.SqlClient.SqlCommand
         Dim StrParameters() As String
         Dim StrOutParameters() As String
-        Dim DBSqlCommand As New System.Data.SqlClient.SqlCommand
-        Dim DBSqlConnection As New System.Data.SqlClient.SqlConnection
-        Dim StrName As String
+        Dim DBSqlCommand As System.Data.SqlClient.SqlCommand
+        Dim DBSqlConnection As System.Data.SqlClient.SqlConnection
 
         StrParameters = Split(pStrParameter, ",")
         StrOutParameters = Split(pStrOutParmeter, ",")
@@ -1013,9 +989,7 @@ Public Class LibDBCommon
                 DBSqlCommand.Parameters.Add(StrParameters(0), SqlDbType.Int).Direction = ParameterDirection.Input
             End If
 
-            StrName = "" + StrParameters(0) + ""
-
-            DBSqlCommand.Parameters(StrName).Value = StrParameters(2)
+            DBSqlCommand.Parameters(StrParameters(0)).Value = StrParameters(2)
         End If
 
         If pStrOutParmeter <> "" Then
@@ -1145,10 +1119,8 @@ Public Class LibDBCommon
      ByVal SQL As String, _
      ByVal ConnectString As String) As Integer
 
-        Dim cmd As IDbCommand = Nothing
-        cmd = CreateCommand(SQL, ConnectString)
-        Dim Res As Integer = ExecuteSQL(cmd, True)
-        Return Res
+        Dim cmd As IDbCommand = CreateCommand(SQL, ConnectString)
+        Return ExecuteSQL(cmd, True)
     End Function
 
     Public Function CreateTable(ByVal pStrColumns As String) As DataTable
@@ -1182,7 +1154,7 @@ Public Class LibDBCommon
         For i = 0 To StrColumnNames.Length - 1
             StrArrayOfValues = Split(StrColumnNames(i), "|")
             Column = New DataColumn
-            Column.DataType = System.Type.GetType("" + StrArrayOfValues(1) + "")
+            Column.DataType = System.Type.GetType(StrArrayOfValues(1))
             Column.ColumnName = StrArrayOfValues(0)
             Table.Columns.Add(Column)
         Next
