@@ -809,9 +809,9 @@ Public Class LibDBCommon
             Next
             'Loop to add all parameter value managed in sp
             For i = 1 To StrProcedureAndValues.Length - 1
-                Dim StrColumnNameParameters2() As String
-                StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
-                Cmd.Parameters(StrColumnNameParameters2(0)).Value = StrProcedureAndValues(i)
+                Dim StrColumnNameParameters() As String
+                StrColumnNameParameters = Split(StrParameters(i - 1), ",")
+                Cmd.Parameters(StrColumnNameParameters(0)).Value = StrProcedureAndValues(i)
             Next
             Cmd.Connection.Open()
             Cmd.CommandTimeout = 3000
@@ -864,9 +864,9 @@ Public Class LibDBCommon
             Next
             'Loop to add all parameter value managed in sp
             For i = 1 To StrProcedureAndValues.Length - 1
-                Dim StrColumnNameParameters2() As String
-                StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
-                Cmd.Parameters(StrColumnNameParameters2(0)).Value = StrProcedureAndValues(i)
+                Dim StrColumnNameParameters() As String
+                StrColumnNameParameters = Split(StrParameters(i - 1), ",")
+                Cmd.Parameters(StrColumnNameParameters(0)).Value = StrProcedureAndValues(i)
             Next
             Cmd.CommandTimeout = 3000
             Cmd.Connection.Open()
@@ -913,9 +913,9 @@ Public Class LibDBCommon
             Next
             'Loop to add all parameter value managed in sp
             For i = 1 To StrProcedureAndValues.Length - 1
-                Dim StrColumnNameParameters2() As String
-                StrColumnNameParameters2 = Split(StrParameters(i - 1), ",")
-                Cmd.Parameters(StrColumnNameParameters2(0)).Value = StrProcedureAndValues(i)
+                Dim StrColumnNameParameters() As String
+                StrColumnNameParameters = Split(StrParameters(i - 1), ",")
+                Cmd.Parameters(StrColumnNameParameters(0)).Value = StrProcedureAndValues(i)
             Next
             Cmd.CommandTimeout = 3000
             Cmd.Connection.Open()
