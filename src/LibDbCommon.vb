@@ -413,7 +413,7 @@ Public Class LibDBCommon
      ByVal ConnectString As String, _
      ByVal OpenConnection As Boolean) As OdbcCommand
 
-        Dim cm As IDbCommand
+        Dim cm As OdbcCommand
         cm = CreateCommandODBC(SQL)
 
         ' Create a Connection instance
@@ -562,7 +562,7 @@ Public Class LibDBCommon
      ByVal SQL As String, _
      ByVal ConnectString As String) As OleDbDataAdapter
 
-        Dim Adapter As System.Data.IDbDataAdapter
+        Dim Adapter As OleDbDataAdapter
         ' Create a DataAdapter
         Adapter = DataProvider.CreateDataAdapterOleDb()
 
